@@ -1,7 +1,7 @@
 Imports System.Data
 Imports System.Data.SqlClient
 Public Class clsTablaMAEEOC
-    Private lcl_ConnectionString As String = " uid=<usuario>;pwd=<password>;database=rd083bd02;language=Español;network=DBMSSOCN;address=db.example,8058;"
+    Private lcl_ConnectionString As String = " uid=<usuario>;pwd=<password>;database=rd083bd02;language=Español;address=tcp:db.example,8058;"
 
     Private lcl_Tabla As String = "MAEEOC"
     Private lcl_DireccionDatos As String = ""

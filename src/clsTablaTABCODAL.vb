@@ -7,7 +7,7 @@ Imports System.Data.OleDb
 ''' Datos to match.
 ''' </summary>
 Public Class clsTablaTABCODAL
-    Private lcl_ConnectionString As String = "uid=usr_app;pwd=<password>;database=rd083bd02;network=DBMSSOCN;address=sql.example,8058;"
+    Private lcl_ConnectionString As String = "uid=usr_app;pwd=<password>;database=rd083bd02;address=tcp:sql.example,8058;"
 
     Private lcl_Tabla As String = "TABCODAL"
 
