@@ -1,0 +1,48 @@
+-- Tables of DescarOC: MAEEOC holds each downloaded order's header, TABSU maps the customer's
+-- branch (URBANIZ) to the branch code KOSU, TABCODAL maps a supplier's product code (KOPRAL,
+-- KOEN) to the own product code KOPR.
+CREATE TABLE IF NOT EXISTS MAEEOC (
+    NroOrdenCompra INT NOT NULL PRIMARY KEY,
+    Sucursal VARCHAR(10),
+    IdSucursalCliente INT,
+    RutProveedor VARCHAR(20),
+    CodigoProveedor VARCHAR(20),
+    FechaIngreso DATETIME,
+    Neto DOUBLE,
+    Iva DOUBLE,
+    Total DOUBLE,
+    NombreFantasia VARCHAR(100),
+    RazonSocial VARCHAR(50),
+    XML LONGTEXT,
+    CondicionPago VARCHAR(100)
+);
+
+CREATE TABLE IF NOT EXISTS TABSU (
+    KOSU CHAR(3) NOT NULL PRIMARY KEY,
+    URBANIZ VARCHAR(50)
+);
+
+CREATE TABLE IF NOT EXISTS TABCODAL (
+    KOPRAL VARCHAR(20) NOT NULL,
+    KOPR VARCHAR(13),
+    NOKOPRAL VARCHAR(50),
+    KOEN VARCHAR(13) NOT NULL,
+    NMARCA VARCHAR(20),
+    CANTMINCOM DOUBLE,
+    MULTDECOM DOUBLE,
+    KOPRAL2 VARCHAR(20),
+    KOPRAL3 VARCHAR(20),
+    KOPRAL4 VARCHAR(20),
+    KOPRAL5 VARCHAR(20),
+    AUX01 VARCHAR(20),
+    AUX02 VARCHAR(20),
+    AUX03 VARCHAR(20),
+    AUX04 VARCHAR(20),
+    AUX05 VARCHAR(20),
+    AUX06 VARCHAR(20),
+    CONMULTI BOOLEAN NOT NULL DEFAULT FALSE,
+    UNIMULTI INT,
+    MULTIPLO DOUBLE,
+    TXTMULTI VARCHAR(50),
+    PRIMARY KEY (KOPRAL, KOEN)
+);
