@@ -18,7 +18,7 @@ esperar() { # port
 if ! mariadb-admin --socket="$SOCK" ping >/dev/null 2>&1; then
     [ -d "$RUN/db/mysql" ] || mariadb-install-db --datadir="$RUN/db" --user=root >/dev/null
     mariadbd --datadir="$RUN/db" --socket="$SOCK" --skip-networking --user=root \
-        --pid-file="$RUN/mariadb.pid" --log-error="$RUN/mariadb.log" &
+        --pid-file="$RUN/mariadb.pid" --log-error="$RUN/mariadb.log" >/dev/null 2>&1 &
     for _ in $(seq 100); do mariadb-admin --socket="$SOCK" ping >/dev/null 2>&1 && break; sleep 0.2; done
 fi
 mariadb --socket="$SOCK" -u root <<SQL
