@@ -76,12 +76,17 @@ Public Class PruebasFormulario
     End Sub
 
     <Fact>
-    Public Sub Automatico_NoGuardaNiConfirmaUnaOrdenSinNumeroOFueraDeLaCarpeta()
+    Public Sub Automatico_NoHaceNadaSiFallaLaLlamadaNiGuardaOrdenesSinNumeroOFueraDeLaCarpeta()
+        ' A file that is not XML makes the service answer with a fault.
+        File.WriteAllText(Path.Combine(sOrdenes, "0.xml"), "no es xml")
+        Dim f As Form1 = Abrir()
+        Clic(f, "BtnAutomatico")
+        Tic(f)
+        Assert.Equal("", f.Controls("TextBox1").Text)
+        File.Delete(Path.Combine(sOrdenes, "0.xml"))
         Dim xSinNumero As XElement = Orden("1001")
         xSinNumero.Element("NroOrdenCompra").Remove()
         Pendiente("1.xml", xSinNumero)
-        Dim f As Form1 = Abrir()
-        Clic(f, "BtnAutomatico")
         Tic(f)
         Assert.True(File.Exists(Path.Combine(sOrdenes, "1.xml")))
         File.Delete(Path.Combine(sOrdenes, "1.xml"))
