@@ -29,14 +29,14 @@ SQL
 mariadb --socket="$SOCK" -u root descaroc < src/schema.sql
 
 for stub in ServidorSql ServicioOC; do
-    [ -d "stubs/$stub" ] && dotnet build "stubs/$stub" -c Release -o "$RUN/bin/$stub" -v q -nologo >/dev/null
+    dotnet build "stubs/$stub" -c Release -o "$RUN/bin/$stub" -v q -nologo >/dev/null
 done
 if ! (exec 3<>/dev/tcp/127.0.0.1/1433) 2>/dev/null; then
     dotnet "$RUN/bin/ServidorSql/ServidorSql.dll" 1433 \
         "Server=$SOCK;Protocol=Unix;User ID=descaroc;Password=descaroc;Database=descaroc" >>"$RUN/ServidorSql.log" 2>&1 &
 fi
 esperar 1433
-if [ -d stubs/ServicioOC ] && ! (exec 3<>/dev/tcp/127.0.0.1/8731) 2>/dev/null; then
+if ! (exec 3<>/dev/tcp/127.0.0.1/8731) 2>/dev/null; then
     dotnet "$RUN/bin/ServicioOC/ServicioOC.dll" http://127.0.0.1:8731/ "$RUN/ordenes" >>"$RUN/ServicioOC.log" 2>&1 &
     esperar 8731
 fi
