@@ -8,6 +8,9 @@ Public Class PruebasFormulario
     Private ReadOnly lFormularios As New List(Of Form1)
 
     Public Sub New()
+        ' As the program's start does (My.MyApplication), before any form exists: under Mono the
+        ' service client's reply would otherwise wait for the form's thread, blocked in the call.
+        WindowsFormsSynchronizationContext.AutoInstall = False
         Reiniciar()
         Sql("INSERT INTO TABSU (KOSU, URBANIZ) VALUES ('001', '100'), ('002', '200')")
         Sql("INSERT INTO TABCODAL (KOPRAL, KOPR, KOEN) VALUES ('P1', 'RND-1', '7654321'), ('P1', 'RND-OTRO', '999')")
