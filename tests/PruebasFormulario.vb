@@ -164,4 +164,15 @@ Public Class PruebasFormulario
         Assert.Equal("600,400", Ajustes("Size"))
         Assert.Equal(New Drawing.Rectangle(40, 50, 600, 400), Abrir().Bounds)
     End Sub
+
+    <Fact>
+    Public Sub PosicionYTamanio_SinAjustesGuardadosElSegundoInicioTomaLosDeFabrica()
+        ' The file where Mono's settings provider keeps this host's user settings.
+        File.Delete(Type.GetType("System.Configuration.CustomizableFileSettingsProvider, System").GetProperty("UserLocalFullPath", BindingFlags.NonPublic Or BindingFlags.Static).GetValue(Nothing))
+        Ajustes.Reload()
+        ' Only Position is assigned and saved; the other settings still hold their defaults.
+        Llamar(Abrir(), "OnMove", EventArgs.Empty)
+        Ajustes.Reload()
+        Assert.Equal(New Drawing.Size(542, 314), Abrir().Size)
+    End Sub
 End Class
