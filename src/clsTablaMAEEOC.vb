@@ -13,6 +13,7 @@ Public Class clsTablaMAEEOC
     Private lcl_Parametros As New Collection
     Private lcl_CampoClave As String = "NroOrdenCompra"
     Private lcl_NroOrdenCompra As Integer
+    Private lcl_NroOrdenCompraOriginal As Integer?       'el numero de la fila cargada, con el que Guardar la busca
     Private lcl_Sucursal As String
     Private lcl_IdSucursalCliente As Integer
     Private lcl_RutProveedor As String
@@ -66,14 +67,13 @@ Public Class clsTablaMAEEOC
     End Sub
 
     ''' <summary>
-    ''' The current row is reloaded into the fields, then every row is dropped. Count becomes 0, and
-    ''' MoveFirst and MoveLast report both BOF and EOF until RecargaDatosTabla runs again.
+    ''' The current row is reloaded into the fields, so an edit or a new record is dropped; the
+    ''' rows in Datos stay.
     ''' </summary>
     Public Sub Cancelar()
         lcl_Nuevo = False
         LimpiaDatos()
         CargaDatos(lcl_Indice)
-        Datos.Clear()
     End Sub
 
     ''' <summary>
@@ -104,7 +104,8 @@ Public Class clsTablaMAEEOC
         End Get
         Set(ByVal vIndice As Integer)
             ' Only values above CantidadRegistros are ignored. That count comes from the last
-            ' reload or CuentaRegistros, not from the rows now in Datos.
+            ' reload or CuentaRegistros, not from the rows now in Datos. A value with no row in
+            ' Datos, such as CantidadRegistros itself or a negative one, leaves every field blank.
             If vIndice > lcl_CantidadRegistros Then
                 Exit Property
             End If
@@ -120,12 +121,13 @@ Public Class clsTablaMAEEOC
     Public Sub CargaDatos(ByVal vIndice As Integer)
         LimpiaDatos()
 
-        If Datos.Rows.Count = 0 Or vIndice > Datos.Rows.Count Then Exit Sub
+        If Datos.Rows.Count = 0 Or vIndice >= Datos.Rows.Count Or vIndice < 0 Then Exit Sub
 
         ' Each read is guarded because EjecutaQry can fill Datos with any set of columns. Fields
         ' whose column is absent keep the defaults from LimpiaDatos.
         If Datos.Columns.Contains("NroOrdenCompra") Then
             lcl_NroOrdenCompra = IIf(IsDBNull(Datos.Rows(vIndice).Item("NroOrdenCompra")), 0, Datos.Rows(vIndice).Item("NroOrdenCompra"))
+            lcl_NroOrdenCompraOriginal = lcl_NroOrdenCompra
         End If
         If Datos.Columns.Contains("Sucursal") Then
             lcl_Sucursal = IIf(IsDBNull(Datos.Rows(vIndice).Item("Sucursal")), "", Datos.Rows(vIndice).Item("Sucursal"))
@@ -222,6 +224,7 @@ Public Class clsTablaMAEEOC
 
     Private Sub LimpiaDatos()
         lcl_NroOrdenCompra = 0
+        lcl_NroOrdenCompraOriginal = Nothing
         lcl_Sucursal = ""
         lcl_IdSucursalCliente = 0
         lcl_RutProveedor = ""
@@ -385,14 +388,13 @@ Public Class clsTablaMAEEOC
             DireccionDatos = lcl_DireccionDatos
         End Get
         Set(ByVal valor As String)
-            ' This rebuilds the connection string from the data source and provider alone,
-            ' dropping every other setting.
-            Dim nuevaCadenaConexion As OleDb.OleDbConnectionStringBuilder
+            ' This rebuilds the connection string from the data source alone, dropping every
+            ' other setting. The provider stays in its field: SqlConnection takes no Provider key.
+            Dim nuevaCadenaConexion As SqlClient.SqlConnectionStringBuilder
 
             lcl_DireccionDatos = valor
-            nuevaCadenaConexion = New OleDb.OleDbConnectionStringBuilder
+            nuevaCadenaConexion = New SqlClient.SqlConnectionStringBuilder
             nuevaCadenaConexion.DataSource = lcl_DireccionDatos
-            nuevaCadenaConexion.Provider = lcl_ProveedorDeDatos
             lcl_ConnectionString = nuevaCadenaConexion.ConnectionString
             oCon.ConnectionString = lcl_ConnectionString
         End Set
@@ -415,12 +417,12 @@ Public Class clsTablaMAEEOC
         Dim iResultados As Integer
 
         ' The key is quoted, and Select converts it to the column type. A value containing a
-        ' single quote breaks the filter expression. Only the field values move to the match:
-        ' Indice keeps its old value, so MoveNext and MovePrevious continue from the earlier
-        ' position.
+        ' single quote breaks the filter expression. Indice moves to the match, so MoveNext and
+        ' MovePrevious continue from there.
         oFilas = Datos.Select("NroOrdenCompra = '" & sValorClave & "'")
         iResultados = oFilas.Count
         If iResultados > 0 Then
+            lcl_Indice = Datos.Rows.IndexOf(oFilas(0))
             CargaDatos(Datos.Rows.IndexOf(oFilas(0)))
         End If
         Return iResultados
@@ -433,6 +435,7 @@ Public Class clsTablaMAEEOC
         oFilas = Datos.Select("[" & sCampo & "] = '" & sValorClave & "'")
         iResultados = oFilas.Count
         If iResultados > 0 Then
+            lcl_Indice = Datos.Rows.IndexOf(oFilas(0))
             CargaDatos(Datos.Rows.IndexOf(oFilas(0)))
         End If
         Return iResultados
@@ -444,6 +447,7 @@ Public Class clsTablaMAEEOC
         oFilas = Datos.Select("[" & sCampo & "] = " & iValorClave)
         iResultados = oFilas.Count
         If iResultados > 0 Then
+            lcl_Indice = Datos.Rows.IndexOf(oFilas(0))
             CargaDatos(Datos.Rows.IndexOf(oFilas(0)))
         End If
         Return iResultados
@@ -455,6 +459,7 @@ Public Class clsTablaMAEEOC
         oFilas = Datos.Select("[" & sCampo & "] = " & lValorClave)
         iResultados = oFilas.Count
         If iResultados > 0 Then
+            lcl_Indice = Datos.Rows.IndexOf(oFilas(0))
             CargaDatos(Datos.Rows.IndexOf(oFilas(0)))
         End If
         Return iResultados
@@ -468,6 +473,7 @@ Public Class clsTablaMAEEOC
         oFilas = Datos.Select("[" & sCampo & "] = " & CorrigeDecimal(dValorClave))
         iResultados = oFilas.Count
         If iResultados > 0 Then
+            lcl_Indice = Datos.Rows.IndexOf(oFilas(0))
             CargaDatos(Datos.Rows.IndexOf(oFilas(0)))
         End If
         Return iResultados
@@ -530,7 +536,7 @@ Public Class clsTablaMAEEOC
         comandoSQL.InsertCommand.Parameters.AddWithValue("@XML", lcl_XML.Replace("'", Chr(34)))
         comandoSQL.InsertCommand.Parameters.AddWithValue("@CondicionPago", If(lcl_CondicionPago, ""))
 
-        ' A failure is shown to the user and leaves Resultado at 0; the code below still runs.
+        ' A failure is shown to the user, leaves Resultado at 0 and Datos as it was.
         Try
             Resultado = comandoSQL.InsertCommand.ExecuteNonQuery()
         Catch ex As Exception
@@ -540,6 +546,7 @@ Public Class clsTablaMAEEOC
 
         comandoSQL.Dispose()
         oCon.Close()
+        If Resultado = 0 Then Return Resultado
 
         ' An empty Datos may have no columns yet, so it is loaded from the server instead of
         ' adding a row by hand. Nuevo is reset only in the other branch.
@@ -570,6 +577,7 @@ Public Class clsTablaMAEEOC
 
             oFila.EndEdit()
             Datos.Rows.Add(oFila)
+            lcl_NroOrdenCompraOriginal = lcl_NroOrdenCompra
             lcl_Nuevo = False
         End If
 
@@ -583,8 +591,9 @@ Public Class clsTablaMAEEOC
         Dim oFilas() As DataRow
         Dim oDatosCliente As New SqlClient.SqlDataAdapter("", oCon)
 
-        ' The WHERE clause and the SET of NroOrdenCompra use the same value, so the order number
-        ' itself cannot be changed through Guardar.
+        ' The WHERE clause takes the number of the row as it was loaded, so a changed order number
+        ' moves that row and does not overwrite another order.
+        Dim iClave As Integer = If(lcl_NroOrdenCompraOriginal, lcl_NroOrdenCompra)
         oDatosCliente.UpdateCommand = New SqlClient.SqlCommand("UPDATE MAEEOC SET " &
                           "MAEEOC.NroOrdenCompra = " & lcl_NroOrdenCompra.ToString & ", " &
                           "MAEEOC.Sucursal = @Sucursal, " &
@@ -599,7 +608,7 @@ Public Class clsTablaMAEEOC
                           "MAEEOC.RazonSocial = @RazonSocial, " &
                           "MAEEOC.XML = @XML, " &
                           "MAEEOC.CondicionPago = @CondicionPago " &
-                          "WHERE MAEEOC.NroOrdenCompra = " & lcl_NroOrdenCompra.ToString, oCon)
+                          "WHERE MAEEOC.NroOrdenCompra = " & iClave.ToString, oCon)
         oDatosCliente.UpdateCommand.Parameters.AddWithValue("@Sucursal", If(lcl_Sucursal, ""))
         oDatosCliente.UpdateCommand.Parameters.AddWithValue("@RutProveedor", If(lcl_RutProveedor, ""))
         oDatosCliente.UpdateCommand.Parameters.AddWithValue("@CodigoProveedor", If(lcl_CodigoProveedor, ""))
@@ -618,11 +627,14 @@ Public Class clsTablaMAEEOC
 
         oDatosCliente.Dispose()
         oCon.Close()
+        ' A failed UPDATE leaves Datos as it was.
+        If Resultado = 0 Then Return Resultado
+        lcl_NroOrdenCompraOriginal = lcl_NroOrdenCompra
 
         ' If no loaded row has this number, oFilas(0) throws and the empty Catch leaves Datos
         ' unchanged.
         Try
-            oFilas = Datos.Select("NroOrdenCompra = " & lcl_NroOrdenCompra.ToString)
+            oFilas = Datos.Select("NroOrdenCompra = " & iClave.ToString)
             oFilas(0).BeginEdit()
             oFilas(0).Item("NroOrdenCompra") = lcl_NroOrdenCompra
             oFilas(0).Item("Sucursal") = lcl_Sucursal
@@ -660,10 +672,10 @@ Public Class clsTablaMAEEOC
             MsgBox(ex.Message)
             Resultado = 0
         End Try
-        ' A loaded row with this number is required. It is removed from Datos even when the DELETE
-        ' failed, and the fields and Indice are left as they were.
+        ' The loaded row with this number, if any, is removed from Datos only when the DELETE
+        ' succeeded, and the fields and Indice are left as they were.
         oFilas = Datos.Select("NroOrdenCompra = '" & lcl_NroOrdenCompra & "'")
-        Datos.Rows.Remove(oFilas(0))
+        If Resultado > 0 AndAlso oFilas.Count > 0 Then Datos.Rows.Remove(oFilas(0))
         comandoSQL.Dispose()
         oCon.Close()
         Return Resultado
@@ -688,8 +700,7 @@ Public Class clsTablaMAEEOC
 
         ' Parameters from Parametros are attached only to the select command, so the insert,
         ' update and delete branches below run without them. SqlClient lets a parameter sit in one
-        ' collection at a time, so each call needs parameter objects that are not already in
-        ' another command.
+        ' collection at a time, so they are released again at the end for the next call.
         For Each Parametro In lcl_Parametros
             comandoSQL.SelectCommand.Parameters.Add(Parametro)
         Next
@@ -739,6 +750,7 @@ Public Class clsTablaMAEEOC
                     MsgBox(ex.Message)
                 End Try
         End Select
+        comandoSQL.SelectCommand.Parameters.Clear()
         comandoSQL.Dispose()
         oCon.Close()
         Return Resultado

@@ -27,6 +27,7 @@ Public Class clsTablaTABCODAL
     Public oCon As New SqlClient.SqlConnection
     Private lcl_Nuevo As Boolean = False
     Private lcl_KOPRAL As String
+    Private lcl_KOPRALOriginal As String ' La llave de la fila cargada, con la que Guardar la busca
     Private lcl_KOPR As String
     Private lcl_NOKOPRAL As String
     Private lcl_KOEN As String
@@ -79,11 +80,9 @@ Public Class clsTablaTABCODAL
     Public Sub Cancelar()
         ' Retorna los datos al estado anterior
         lcl_Nuevo = False
-        ' The fields are reloaded from the current index first and the rows cleared after. So the
-        ' fields keep the last current row while Count drops to 0.
+        ' The fields are reloaded from the current index, and the rows in Datos stay.
         LimpiaDatos()
         CargaDatos(lcl_Indice)
-        Datos.Clear()
     End Sub
 
     ''' <summary>
@@ -130,6 +129,7 @@ Public Class clsTablaTABCODAL
         ' Each column is read only if the last fill returned it. A query with fewer columns leaves
         ' the rest at the blank values from LimpiaDatos.
         If Datos.Columns.Contains("KOPRAL") Then lcl_KOPRAL = IIf(IsDBNull(Datos.Rows(vIndice)("KOPRAL")), "", Datos.Rows(vIndice)("KOPRAL"))
+        If Datos.Columns.Contains("KOPRAL") Then lcl_KOPRALOriginal = lcl_KOPRAL
         If Datos.Columns.Contains("KOPR") Then lcl_KOPR = IIf(IsDBNull(Datos.Rows(vIndice)("KOPR")), "", Datos.Rows(vIndice)("KOPR"))
         If Datos.Columns.Contains("NOKOPRAL") Then lcl_NOKOPRAL = IIf(IsDBNull(Datos.Rows(vIndice)("NOKOPRAL")), "", Datos.Rows(vIndice)("NOKOPRAL"))
         If Datos.Columns.Contains("KOEN") Then lcl_KOEN = IIf(IsDBNull(Datos.Rows(vIndice)("KOEN")), "", Datos.Rows(vIndice)("KOEN"))
@@ -213,6 +213,7 @@ Public Class clsTablaTABCODAL
     ''' </summary>
     Private Sub LimpiaDatos()
         lcl_KOPRAL = ""
+        lcl_KOPRALOriginal = Nothing
         lcl_KOPR = ""
         lcl_NOKOPRAL = ""
         lcl_KOEN = ""
@@ -452,11 +453,10 @@ Public Class clsTablaTABCODAL
         End Get
         Set(ByVal vNewValue As String)
             lcl_DireccionDatos = vNewValue
-            ' The whole connection string is replaced by Provider and Data Source alone, and
-            ' earlier keys are dropped.
-            Dim csb As New OleDbConnectionStringBuilder
+            ' The whole connection string is replaced by Data Source alone, and earlier keys are
+            ' dropped. The provider stays in its field: SqlConnection takes no Provider key.
+            Dim csb As New SqlConnectionStringBuilder
             csb.DataSource = lcl_DireccionDatos
-            csb.Provider = lcl_ProveedorDeDatos
             lcl_ConnectionString = csb.ConnectionString
             oCon.ConnectionString = lcl_ConnectionString
         End Set
@@ -478,6 +478,7 @@ Public Class clsTablaTABCODAL
         cResults = aDatosBusqueda.Count
         If cResults > 0 Then
             ' Resultados positivos, actualiza el apuntador del indice
+            lcl_Indice = Datos.Rows.IndexOf(aDatosBusqueda(0))
             CargaDatos(Datos.Rows.IndexOf(aDatosBusqueda(0)))
         End If
         Return cResults
@@ -493,6 +494,7 @@ Public Class clsTablaTABCODAL
         cResults = aDatosBusqueda.Count
         If cResults > 0 Then
             ' Resultados positivos, actualiza el apuntador del indice
+            lcl_Indice = Datos.Rows.IndexOf(aDatosBusqueda(0))
             CargaDatos(Datos.Rows.IndexOf(aDatosBusqueda(0)))
         End If
         Return cResults
@@ -506,6 +508,7 @@ Public Class clsTablaTABCODAL
         cResults = aDatosBusqueda.Count
         If cResults > 0 Then
             ' Resultados positivos, actualiza el apuntador del indice
+            lcl_Indice = Datos.Rows.IndexOf(aDatosBusqueda(0))
             CargaDatos(Datos.Rows.IndexOf(aDatosBusqueda(0)))
         End If
         Return cResults
@@ -520,6 +523,7 @@ Public Class clsTablaTABCODAL
         cResults = aDatosBusqueda.Count
         If cResults > 0 Then
             ' Resultados positivos, actualiza el apuntador del indice
+            lcl_Indice = Datos.Rows.IndexOf(aDatosBusqueda(0))
             CargaDatos(Datos.Rows.IndexOf(aDatosBusqueda(0)))
         End If
         Return cResults
@@ -535,6 +539,7 @@ Public Class clsTablaTABCODAL
         cResults = aDatosBusqueda.Count
         If cResults > 0 Then
             ' Resultados positivos, actualiza el apuntador del indice
+            lcl_Indice = Datos.Rows.IndexOf(aDatosBusqueda(0))
             CargaDatos(Datos.Rows.IndexOf(aDatosBusqueda(0)))
         End If
         Return cResults
@@ -599,8 +604,7 @@ Public Class clsTablaTABCODAL
         End With
         Dim iRetorno As Integer
         Try
-            ' A failure shows its message and returns 0; the local table is updated after this in
-            ' either case.
+            ' A failure shows its message and returns 0, and the local table is left as it was.
             iRetorno = Insertador.InsertCommand.ExecuteNonQuery()
         Catch e As Exception
             MsgBox(e.Message)
@@ -608,6 +612,7 @@ Public Class clsTablaTABCODAL
         End Try
         Insertador.Dispose()
         oCon.Close()
+        If iRetorno = 0 Then Return iRetorno
         ' An empty Datos may have no columns yet, so NewRow could not take the named fields. It is
         ' filled from the table instead, and MoveFirst loads its first row. In that branch
         ' lcl_Nuevo stays True.
@@ -641,6 +646,7 @@ Public Class clsTablaTABCODAL
             nReg.Item("TXTMULTI") = lcl_TXTMULTI
             nReg.EndEdit()
             Datos.Rows.Add(nReg)
+            lcl_KOPRALOriginal = lcl_KOPRAL
             lcl_Nuevo = False
         End If
         Return iRetorno
@@ -649,11 +655,12 @@ Public Class clsTablaTABCODAL
     Public Function Guardar() As Integer
         ' Actualiza el registro actual a BD
         Dim aDatosBusqueda() As DataRow
+        Dim sClave As String = If(lcl_KOPRALOriginal, lcl_KOPRAL)
         oCon.Open()
         Dim Insertador As New SqlClient.SqlDataAdapter("", oCon)
         With Insertador
-            ' The same @KOPRAL both sets and finds the row, so KOPRAL cannot be changed here. A
-            ' new key in the field updates whichever row already has that key, or none.
+            ' The row is found by its key as it was loaded (or, with no row loaded, by the field),
+            ' so a new key in the field changes this row's KOPRAL and leaves the other rows alone.
             .UpdateCommand = New SqlClient.SqlCommand( _
                 "UPDATE TABCODAL SET " & _
                 "TABCODAL.KOPRAL = @KOPRAL, " & _
@@ -677,8 +684,9 @@ Public Class clsTablaTABCODAL
                 "TABCODAL.UNIMULTI = @UNIMULTI, " & _
                 "TABCODAL.MULTIPLO = @MULTIPLO, " & _
                 "TABCODAL.TXTMULTI = @TXTMULTI " & _
-                "WHERE TABCODAL.KOPRAL = @KOPRAL", oCon)
+                "WHERE TABCODAL.KOPRAL = @KOPRALOriginal", oCon)
             AsignaParametros(.UpdateCommand)
+            .UpdateCommand.Parameters.AddWithValue("@KOPRALOriginal", If(sClave, ""))
         End With
         Dim iRetorno As Integer
         Try
@@ -689,8 +697,12 @@ Public Class clsTablaTABCODAL
         End Try
         Insertador.Dispose()
         oCon.Close()
+        ' Un UPDATE fallido, o una llave que Datos no tiene, deja Datos como estaba
+        If iRetorno = 0 Then Return iRetorno
+        lcl_KOPRALOriginal = lcl_KOPRAL
         ' Actualiza los datos en el objeto
-        aDatosBusqueda = Datos.Select("KOPRAL = '" & Replace(lcl_KOPRAL, "'", "''") & "'")
+        aDatosBusqueda = Datos.Select("KOPRAL = '" & Replace(sClave, "'", "''") & "'")
+        If aDatosBusqueda.Count = 0 Then Return iRetorno
         aDatosBusqueda(0).BeginEdit()
         aDatosBusqueda(0)("KOPRAL") = lcl_KOPRAL
         aDatosBusqueda(0)("KOPR") = lcl_KOPR
@@ -736,9 +748,9 @@ Public Class clsTablaTABCODAL
             MsgBox(e.Message)
             iRetorno = 0
         End Try
-        ' actualiza el registro local borrando el registro actual del DataTable
+        ' actualiza el registro local borrando el registro actual del DataTable, si el DELETE lo borró
         aDatosBusqueda = Datos.Select("KOPRAL = '" & Replace(lcl_KOPRAL, "'", "''") & "'")
-        Datos.Rows.Remove(aDatosBusqueda(0))
+        If iRetorno > 0 AndAlso aDatosBusqueda.Count > 0 Then Datos.Rows.Remove(aDatosBusqueda(0))
         ' Libera la memoria asignada y cierra conexión
         Borrador.Dispose()
         oCon.Close()
@@ -757,7 +769,8 @@ Public Class clsTablaTABCODAL
         oCon.Open()
         Dim Adaptador As New SqlClient.SqlDataAdapter("", oCon)
         ' Only the select branch uses these parameters. The insert, update and delete branches
-        ' build new commands that carry none of them.
+        ' build new commands that carry none of them. They are released again at the end, since
+        ' SqlClient lets a parameter sit in one collection at a time.
         For Each vParametro As SqlClient.SqlParameter In lcl_Parametros
             Adaptador.SelectCommand.Parameters.Add(vParametro)
         Next
@@ -796,6 +809,7 @@ Public Class clsTablaTABCODAL
                     MsgBox(e.Message)
                 End Try
         End Select
+        Adaptador.SelectCommand.Parameters.Clear()
         Adaptador.Dispose()
         oCon.Close()
         Return iResultado

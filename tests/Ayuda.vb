@@ -105,8 +105,11 @@ Module Ayuda
                                     Next
                                 End Sub
         oReloj.Start()
-        accion()
-        oReloj.Dispose()
+        Try
+            accion()
+        Finally
+            oReloj.Dispose()
+        End Try
         Return lTextos
     End Function
 End Module
