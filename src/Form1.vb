@@ -28,12 +28,15 @@ Public Class Form1
             Try
                 XmlOrden = orden.obtenerOrdenCompra("OC7436", 1, 78222260)
             Catch ex As Exception
-
+                MsgBox(ex.Message)
+                ' A faulted client can only be aborted; Close then does nothing.
+                orden.Abort()
             End Try
             orden.Close()
             If IsNothing(XmlOrden) Then Exit Sub
             TextBox1.Text = XmlOrden.ToString
             oOrden = CargaOrdenCompra(XmlOrden)
+            If IsNothing(oOrden.NOrden) Then Exit Sub
             Dim sPath As String
             sPath = RutaEnGuardado("OC_" & oOrden.NOrden & ".xml")
             If IsNothing(sPath) Then Exit Sub
@@ -272,6 +275,7 @@ Public Class Form1
             Catch ex As Exception
                 ' A failed service call ends this tick silently, and the next tick tries again.
                 XmlOrden = Nothing
+                orden.Abort()
             End Try
             orden.Close()
             If IsNothing(XmlOrden) Then Exit Sub
@@ -345,7 +349,12 @@ Public Class Form1
             Dim servicio As New DescarOC.ServicioOC.DescargaOCAsociadosSoapClient
             servicio.Open()
             Dim xOk As XElement
-            xOk = servicio.ordenCompraDescargada("OC7436", 1, 78222260, oOrden.NOrden)
+            Try
+                xOk = servicio.ordenCompraDescargada("OC7436", 1, 78222260, oOrden.NOrden)
+            Catch ex As Exception
+                ' An order left unconfirmed is handed out again, and a later tick confirms it.
+                servicio.Abort()
+            End Try
             servicio.Close()
 
 
@@ -392,6 +401,7 @@ Public Class Form1
             If IsNothing(XmlOrden) Then Exit Sub
             TextBox1.Text = XmlOrden.ToString
             oOrden = CargaOrdenCompra(XmlOrden)
+            If IsNothing(oOrden.NOrden) Then Exit Sub
             '' buscar OC descargada
             iContador = .EjecutaQry("SELECT * from MAEEOC WHERE NroOrdenCompra = '" & Replace(oOrden.NOrden, "'", "''") & "'")
             If iContador = 0 Then
@@ -457,8 +467,8 @@ Public Class Form1
 
     Private Sub Form1_Move(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles Me.Move
         ' Move fires on every step of a drag, so settings are saved repeatedly. ResizeEnd below
-        ' saves once per user resize.
-        If Iniciando Then Return
+        ' saves once per user resize. A minimized window's position is off-screen and is not saved.
+        If Iniciando OrElse Me.WindowState = FormWindowState.Minimized Then Return
         My.Settings.Position = Me.Left.ToString & "," & Me.Top.ToString
         My.Settings.Save()
     End Sub

@@ -102,6 +102,18 @@ Public Class PruebasFormulario
     End Sub
 
     <Fact>
+    Public Sub Automatico_SiFallaLaConfirmacionLaOrdenGuardadaQuedaPendiente()
+        ' A file where the service keeps the confirmed orders makes it answer the confirmation with a fault.
+        File.WriteAllText(Path.Combine(sOrdenes, "descargadas"), "")
+        Pendiente("1.xml", Orden("1001"))
+        Dim f As Form1 = Abrir()
+        Clic(f, "BtnAutomatico")
+        Tic(f)
+        Assert.Equal(1190.5, Sql("SELECT Total FROM MAEEOC WHERE NroOrdenCompra = 1001"))
+        Assert.True(File.Exists(Path.Combine(sOrdenes, "1.xml")))
+    End Sub
+
+    <Fact>
     Public Sub Parar_ApagaElRelojYDevuelveLosBotones()
         Dim f As Form1 = Abrir()
         Clic(f, "BtnAutomatico")
