@@ -423,7 +423,7 @@ Public Class clsTablaMAEEOC
         iResultados = oFilas.Count
         If iResultados > 0 Then
             lcl_Indice = Datos.Rows.IndexOf(oFilas(0))
-            CargaDatos(Datos.Rows.IndexOf(oFilas(0)))
+            CargaDatos(lcl_Indice)
         End If
         Return iResultados
     End Function
@@ -436,7 +436,7 @@ Public Class clsTablaMAEEOC
         iResultados = oFilas.Count
         If iResultados > 0 Then
             lcl_Indice = Datos.Rows.IndexOf(oFilas(0))
-            CargaDatos(Datos.Rows.IndexOf(oFilas(0)))
+            CargaDatos(lcl_Indice)
         End If
         Return iResultados
     End Function
@@ -448,7 +448,7 @@ Public Class clsTablaMAEEOC
         iResultados = oFilas.Count
         If iResultados > 0 Then
             lcl_Indice = Datos.Rows.IndexOf(oFilas(0))
-            CargaDatos(Datos.Rows.IndexOf(oFilas(0)))
+            CargaDatos(lcl_Indice)
         End If
         Return iResultados
     End Function
@@ -460,7 +460,7 @@ Public Class clsTablaMAEEOC
         iResultados = oFilas.Count
         If iResultados > 0 Then
             lcl_Indice = Datos.Rows.IndexOf(oFilas(0))
-            CargaDatos(Datos.Rows.IndexOf(oFilas(0)))
+            CargaDatos(lcl_Indice)
         End If
         Return iResultados
     End Function
@@ -474,7 +474,7 @@ Public Class clsTablaMAEEOC
         iResultados = oFilas.Count
         If iResultados > 0 Then
             lcl_Indice = Datos.Rows.IndexOf(oFilas(0))
-            CargaDatos(Datos.Rows.IndexOf(oFilas(0)))
+            CargaDatos(lcl_Indice)
         End If
         Return iResultados
     End Function

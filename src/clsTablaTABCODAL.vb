@@ -479,7 +479,7 @@ Public Class clsTablaTABCODAL
         If cResults > 0 Then
             ' Resultados positivos, actualiza el apuntador del indice
             lcl_Indice = Datos.Rows.IndexOf(aDatosBusqueda(0))
-            CargaDatos(Datos.Rows.IndexOf(aDatosBusqueda(0)))
+            CargaDatos(lcl_Indice)
         End If
         Return cResults
     End Function
@@ -495,7 +495,7 @@ Public Class clsTablaTABCODAL
         If cResults > 0 Then
             ' Resultados positivos, actualiza el apuntador del indice
             lcl_Indice = Datos.Rows.IndexOf(aDatosBusqueda(0))
-            CargaDatos(Datos.Rows.IndexOf(aDatosBusqueda(0)))
+            CargaDatos(lcl_Indice)
         End If
         Return cResults
     End Function
@@ -509,7 +509,7 @@ Public Class clsTablaTABCODAL
         If cResults > 0 Then
             ' Resultados positivos, actualiza el apuntador del indice
             lcl_Indice = Datos.Rows.IndexOf(aDatosBusqueda(0))
-            CargaDatos(Datos.Rows.IndexOf(aDatosBusqueda(0)))
+            CargaDatos(lcl_Indice)
         End If
         Return cResults
     End Function
@@ -524,7 +524,7 @@ Public Class clsTablaTABCODAL
         If cResults > 0 Then
             ' Resultados positivos, actualiza el apuntador del indice
             lcl_Indice = Datos.Rows.IndexOf(aDatosBusqueda(0))
-            CargaDatos(Datos.Rows.IndexOf(aDatosBusqueda(0)))
+            CargaDatos(lcl_Indice)
         End If
         Return cResults
     End Function
@@ -540,7 +540,7 @@ Public Class clsTablaTABCODAL
         If cResults > 0 Then
             ' Resultados positivos, actualiza el apuntador del indice
             lcl_Indice = Datos.Rows.IndexOf(aDatosBusqueda(0))
-            CargaDatos(Datos.Rows.IndexOf(aDatosBusqueda(0)))
+            CargaDatos(lcl_Indice)
         End If
         Return cResults
     End Function
