@@ -1,4 +1,4 @@
-' The jobs share the stand-ins' database, folders and the program's settings, so they run one
+' The tests share the stand-ins' database, folders and the program's settings, so they run one
 ' at a time.
 <Assembly: CollectionBehavior(DisableTestParallelization:=True)>
 

@@ -1,5 +1,5 @@
 ''' <summary>
-''' The jobs of Form1, through the form as the program builds it, against the stand-ins that
+''' What Form1 does, through the form as the program builds it, against the stand-ins that
 ''' stubs/iniciar.sh starts.
 ''' </summary>
 Public Class PruebasFormulario
