@@ -142,7 +142,7 @@ Public Class clsTablaMAEEOC
             lcl_CodigoProveedor = IIf(IsDBNull(Datos.Rows(vIndice).Item("CodigoProveedor")), "", Datos.Rows(vIndice).Item("CodigoProveedor"))
         End If
         If Datos.Columns.Contains("FechaIngreso") Then
-            lcl_FechaIngreso = IIf(IsDBNull(Datos.Rows(vIndice).Item("FechaIngreso")), "#12:00:00#", Datos.Rows(vIndice).Item("FechaIngreso"))
+            lcl_FechaIngreso = IIf(IsDBNull(Datos.Rows(vIndice).Item("FechaIngreso")), #12:00:00#, Datos.Rows(vIndice).Item("FechaIngreso"))
         End If
         If Datos.Columns.Contains("Neto") Then
             lcl_Neto = IIf(IsDBNull(Datos.Rows(vIndice).Item("Neto")), 0, Datos.Rows(vIndice).Item("Neto"))
