@@ -56,10 +56,9 @@ Public Class Form1
                 .Sucursal = oOrden.Sucursal.Codigo
                 .Total = oOrden.Total
                 .XML = XmlOrden.ToString
-                Dim ns As XNamespace = XNamespace.Get("")
                 'buscar Condicion de pago CondicionPago
-                Dim q = XmlOrden.Elements(ns.GetName("CondicionPago")).ToList
-                Dim q2 = q.Elements(ns.GetName("Plazo")).ToList
+                Dim q = XmlOrden.Elements("CondicionPago").ToList
+                Dim q2 = q.Elements("Plazo").ToList
                 Dim cCondPago As String = ""
                 Dim sSeparador As String = ""
                 For Each elemento As XElement In q2
@@ -120,11 +119,9 @@ Public Class Form1
             .Total = XmlOrden.Elements("Total").Value
             ' Plazo keeps only the first Plazo value, while CondicionPago below joins all of them.
             .Plazo = XmlOrden.Elements("CondicionPago").Elements("Plazo").Value
-            ' The empty namespace matches only elements that carry no XML namespace.
-            Dim ns As XNamespace = XNamespace.Get("")
             'buscar Condicion de pago CondicionPago
-            Dim q = XmlOrden.Elements(ns.GetName("CondicionPago")).ToList
-            Dim q2 = q.Elements(ns.GetName("Plazo")).ToList
+            Dim q = XmlOrden.Elements("CondicionPago").ToList
+            Dim q2 = q.Elements("Plazo").ToList
             Dim cCondPago As String = ""
             Dim sSeparador As String = ""
             ' Plazo values are joined with "-". For example, 30 and 60 give "30-60", and no Plazo
@@ -306,10 +303,9 @@ Public Class Form1
                 .Sucursal = oOrden.Sucursal.Codigo
                 .Total = oOrden.Total
                 .XML = XmlOrden.ToString
-                Dim ns As XNamespace = XNamespace.Get("")
                 'buscar Condicion de pago CondicionPago
-                Dim q = XmlOrden.Elements(ns.GetName("CondicionPago")).ToList
-                Dim q2 = q.Elements(ns.GetName("Plazo")).ToList
+                Dim q = XmlOrden.Elements("CondicionPago").ToList
+                Dim q2 = q.Elements("Plazo").ToList
                 Dim cCondPago As String = ""
                 Dim sSeparador As String = ""
                 For Each elemento As XElement In q2
@@ -331,10 +327,9 @@ Public Class Form1
                 .Sucursal = oOrden.Sucursal.Codigo
                 .Total = oOrden.Total
                 .XML = XmlOrden.ToString
-                Dim ns As XNamespace = XNamespace.Get("")
                 'buscar Condicion de pago CondicionPago
-                Dim q = XmlOrden.Elements(ns.GetName("CondicionPago")).ToList
-                Dim q2 = q.Elements(ns.GetName("Plazo")).ToList
+                Dim q = XmlOrden.Elements("CondicionPago").ToList
+                Dim q2 = q.Elements("Plazo").ToList
                 Dim cCondPago As String = ""
                 Dim sSeparador As String = ""
                 For Each elemento As XElement In q2
@@ -417,10 +412,9 @@ Public Class Form1
                 .Sucursal = oOrden.Sucursal.Codigo
                 .Total = oOrden.Total
                 .XML = XmlOrden.ToString
-                Dim ns As XNamespace = XNamespace.Get("")
                 'buscar Condicion de pago CondicionPago
-                Dim q = XmlOrden.Elements(ns.GetName("CondicionPago")).ToList
-                Dim q2 = q.Elements(ns.GetName("Plazo")).ToList
+                Dim q = XmlOrden.Elements("CondicionPago").ToList
+                Dim q2 = q.Elements("Plazo").ToList
                 Dim cCondPago As String = ""
                 Dim sSeparador As String = ""
                 For Each elemento As XElement In q2
@@ -442,10 +436,9 @@ Public Class Form1
                 .Sucursal = oOrden.Sucursal.Codigo
                 .Total = oOrden.Total
                 .XML = XmlOrden.ToString
-                Dim ns As XNamespace = XNamespace.Get("")
                 'buscar Condicion de pago CondicionPago
-                Dim q = XmlOrden.Elements(ns.GetName("CondicionPago")).ToList
-                Dim q2 = q.Elements(ns.GetName("Plazo")).ToList
+                Dim q = XmlOrden.Elements("CondicionPago").ToList
+                Dim q2 = q.Elements("Plazo").ToList
                 Dim cCondPago As String = ""
                 Dim sSeparador As String = ""
                 For Each elemento As XElement In q2
