@@ -589,12 +589,12 @@ Public Class clsTablaMAEEOC
         oCon.Open()
 
         Dim oFilas() As DataRow
-        Dim oDatosCliente As New SqlClient.SqlDataAdapter("", oCon)
+        Dim comandoSQL As New SqlClient.SqlDataAdapter("", oCon)
 
         ' The WHERE clause takes the number of the row as it was loaded, so a changed order number
         ' moves that row and does not overwrite another order.
         Dim iClave As Integer = If(lcl_NroOrdenCompraOriginal, lcl_NroOrdenCompra)
-        oDatosCliente.UpdateCommand = New SqlClient.SqlCommand("UPDATE MAEEOC SET " &
+        comandoSQL.UpdateCommand = New SqlClient.SqlCommand("UPDATE MAEEOC SET " &
                           "MAEEOC.NroOrdenCompra = " & lcl_NroOrdenCompra.ToString & ", " &
                           "MAEEOC.Sucursal = @Sucursal, " &
                           "MAEEOC.IdSucursalCliente = " & lcl_IdSucursalCliente.ToString & ", " &
@@ -609,23 +609,23 @@ Public Class clsTablaMAEEOC
                           "MAEEOC.XML = @XML, " &
                           "MAEEOC.CondicionPago = @CondicionPago " &
                           "WHERE MAEEOC.NroOrdenCompra = " & iClave.ToString, oCon)
-        oDatosCliente.UpdateCommand.Parameters.AddWithValue("@Sucursal", If(lcl_Sucursal, ""))
-        oDatosCliente.UpdateCommand.Parameters.AddWithValue("@RutProveedor", If(lcl_RutProveedor, ""))
-        oDatosCliente.UpdateCommand.Parameters.AddWithValue("@CodigoProveedor", If(lcl_CodigoProveedor, ""))
-        oDatosCliente.UpdateCommand.Parameters.AddWithValue("@NombreFantasia", If(lcl_NombreFantasia, ""))
-        oDatosCliente.UpdateCommand.Parameters.AddWithValue("@RazonSocial", If(lcl_RazonSocial, ""))
-        oDatosCliente.UpdateCommand.Parameters.AddWithValue("@XML", lcl_XML.Replace("'", Chr(34)))
-        oDatosCliente.UpdateCommand.Parameters.AddWithValue("@CondicionPago", If(lcl_CondicionPago, ""))
+        comandoSQL.UpdateCommand.Parameters.AddWithValue("@Sucursal", If(lcl_Sucursal, ""))
+        comandoSQL.UpdateCommand.Parameters.AddWithValue("@RutProveedor", If(lcl_RutProveedor, ""))
+        comandoSQL.UpdateCommand.Parameters.AddWithValue("@CodigoProveedor", If(lcl_CodigoProveedor, ""))
+        comandoSQL.UpdateCommand.Parameters.AddWithValue("@NombreFantasia", If(lcl_NombreFantasia, ""))
+        comandoSQL.UpdateCommand.Parameters.AddWithValue("@RazonSocial", If(lcl_RazonSocial, ""))
+        comandoSQL.UpdateCommand.Parameters.AddWithValue("@XML", lcl_XML.Replace("'", Chr(34)))
+        comandoSQL.UpdateCommand.Parameters.AddWithValue("@CondicionPago", If(lcl_CondicionPago, ""))
 
         Dim Resultado As Integer
         Try
-            Resultado = oDatosCliente.UpdateCommand.ExecuteNonQuery()
+            Resultado = comandoSQL.UpdateCommand.ExecuteNonQuery()
         Catch ex As Exception
             MsgBox(ex.Message)
             Resultado = 0
         End Try
 
-        oDatosCliente.Dispose()
+        comandoSQL.Dispose()
         oCon.Close()
         ' A failed UPDATE leaves Datos as it was.
         If Resultado = 0 Then Return Resultado

@@ -111,14 +111,14 @@ Public Class clsTablaTABCODAL
         Get
             Return lcl_Indice
         End Get
-        Set(ByVal nToVal As Integer)
+        Set(ByVal vIndice As Integer)
             ' Only values above CantidadRegistros are refused. A value equal to it, or a negative
             ' one, is stored, and CargaDatos then leaves every field blank.
-            If nToVal > lcl_CantidadRegistros Then
+            If vIndice > lcl_CantidadRegistros Then
                 Exit Property
             End If
-            lcl_Indice = nToVal
-            CargaDatos(nToVal)
+            lcl_Indice = vIndice
+            CargaDatos(vIndice)
         End Set
     End Property
 
@@ -657,8 +657,8 @@ Public Class clsTablaTABCODAL
         Dim aDatosBusqueda() As DataRow
         Dim sClave As String = If(lcl_KOPRALOriginal, lcl_KOPRAL)
         oCon.Open()
-        Dim Insertador As New SqlClient.SqlDataAdapter("", oCon)
-        With Insertador
+        Dim Actualizador As New SqlClient.SqlDataAdapter("", oCon)
+        With Actualizador
             ' The row is found by its key as it was loaded (or, with no row loaded, by the field),
             ' so a new key in the field changes this row's KOPRAL and leaves the other rows alone.
             .UpdateCommand = New SqlClient.SqlCommand( _
@@ -690,12 +690,12 @@ Public Class clsTablaTABCODAL
         End With
         Dim iRetorno As Integer
         Try
-            iRetorno = Insertador.UpdateCommand.ExecuteNonQuery()
+            iRetorno = Actualizador.UpdateCommand.ExecuteNonQuery()
         Catch e As Exception
             MsgBox(e.Message)
             iRetorno = 0
         End Try
-        Insertador.Dispose()
+        Actualizador.Dispose()
         oCon.Close()
         ' Un UPDATE fallido, o una llave que Datos no tiene, deja Datos como estaba
         If iRetorno = 0 Then Return iRetorno
