@@ -343,9 +343,8 @@ Public Class Form1
             '' Informar Servicio que descarga ok
             Dim servicio As New DescarOC.ServicioOC.DescargaOCAsociadosSoapClient
             servicio.Open()
-            Dim xOk As XElement
             Try
-                xOk = servicio.ordenCompraDescargada("OC7436", 1, 78222260, oOrden.NOrden)
+                servicio.ordenCompraDescargada("OC7436", 1, 78222260, oOrden.NOrden)
             Catch ex As Exception
                 ' An order left unconfirmed is handed out again, and a later tick confirms it.
                 servicio.Abort()
