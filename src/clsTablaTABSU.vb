@@ -1,5 +1,3 @@
-Imports System.Data.SqlClient
-
 ''' <summary>
 ''' Wraps the TABSU table (the branches) as clsTablaTABCODAL does TABCODAL. Datos holds the loaded
 ''' rows and KOSU the branch code of the row that Buscar found.
